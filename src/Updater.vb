@@ -10,7 +10,7 @@ Imports System.Security.Cryptography
 ''' </summary>
 Public Class Updater
 
-    Private Const VERSION_URL As String = "https://weltarel.com/_exe/api.php?action=remote_version"
+    Private Shared ReadOnly VERSION_URL As String = If(Environment.GetEnvironmentVariable("NORVATEC_REMOTE_UPDATE_URL"), "https://weltarel.com/_exe/api.php?action=remote_version")
 
     ''' <summary>
     ''' Verifica si hay una versión actualizada SIN mostrar nada si no hay internet (silencioso).

@@ -1,17 +1,8 @@
-Imports System.IO
 Imports System.ServiceProcess
-Imports System.Threading
 Imports Xunit
 
 ''' <summary>El servicio: eventos de sesión con el Helper real (este mismo exe).</summary>
 Public Class SesionesTests
-
-    ''' <summary>Cuántos Helpers han escrito su INICIO en el log junto al exe.</summary>
-    Private Shared Function Inicios() As Integer
-        Dim ruta = Path.Combine(Path.GetDirectoryName(Program.RutaInstalada()), "logs", "norvatec_remote_diag.log")
-        If Not File.Exists(ruta) Then Return 0
-        Return File.ReadAllText(ruta).Split(New String() {"INICIO (Helper)"}, StringSplitOptions.None).Length - 1
-    End Function
 
     <Fact>
     Public Sub LosEventosDeSesionLanzanVigilanYMatanElHelper()
@@ -21,14 +12,10 @@ Public Class SesionesTests
         sm.Start(helper)
         Try
             Assert.Equal(-1, sm.SesionDelHelper)
-            Dim antes = Inicios()
+            Dim antes = Veces("INICIO (Helper)")
             sm.HandleSessionChange(SessionChangeReason.SessionLogon, 3)
             Assert.Equal(3, sm.SesionDelHelper)
-            Dim limite = Date.Now.AddSeconds(20)
-            While Inicios() = antes AndAlso Date.Now < limite
-                Thread.Sleep(200)
-            End While
-            Assert.Equal(antes + 1, Inicios())
+            Assert.True(Esperar("INICIO (Helper)", antes))
             Assert.True(helper.IsHelperRunning)
 
             ' Ni el bloqueo, ni el desbloqueo con el Helper vivo, ni lo remoto relanzan o matan.
