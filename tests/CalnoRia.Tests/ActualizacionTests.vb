@@ -31,13 +31,17 @@ Public Class Publicacion
     End Sub
 
     Private Sub Atender()
-        While _oyente.IsListening
-            Dim ctx = _oyente.GetContext()
-            Pedidos.Enqueue(ctx.Request.Url.AbsolutePath)
-            Dim cuerpo = If(ctx.Request.Url.AbsolutePath = "/_exe/api.php", Encoding.UTF8.GetBytes(Json), Archivo)
-            If cuerpo Is Nothing Then ctx.Response.StatusCode = 404 Else ctx.Response.OutputStream.Write(cuerpo, 0, cuerpo.Length)
-            ctx.Response.Close()
-        End While
+        ' Al cerrar el oyente (Dispose), GetContext falla y el hilo termina.
+        Try
+            While _oyente.IsListening
+                Dim ctx = _oyente.GetContext()
+                Pedidos.Enqueue(ctx.Request.Url.AbsolutePath)
+                Dim cuerpo = If(ctx.Request.Url.AbsolutePath = "/_exe/api.php", Encoding.UTF8.GetBytes(Json), Archivo)
+                If cuerpo Is Nothing Then ctx.Response.StatusCode = 404 Else ctx.Response.OutputStream.Write(cuerpo, 0, cuerpo.Length)
+                ctx.Response.Close()
+            End While
+        Catch ex As Exception When Not _oyente.IsListening
+        End Try
     End Sub
 
     Public Sub Publicar(version As String, sha256 As String, archivo As Byte())
