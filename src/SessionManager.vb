@@ -96,6 +96,8 @@ Public Class SessionManager
     Private _pollThread As Thread
     Private _isRunning As Boolean = False
     Private _desktopHelper As DesktopHelper
+    ' Stop y el lanzamiento de RelanzarHelper no se cruzan: tras Stop no se lanza otro Helper.
+    Private ReadOnly _lockHelper As New Object()
 
     ' ==================== Eventos ====================
 
@@ -145,9 +147,12 @@ Public Class SessionManager
     End Sub
 
     Public Sub [Stop]()
-        ' Only clears the flag. The polling thread ends on its own after its current sleep.
-        _isRunning = False
-        _desktopHelper?.KillHelper()
+        ' Clears the flag and kills the Helper. A relaunch in progress launches no new one after
+        ' this. The polling thread ends on its own after its current sleep.
+        SyncLock _lockHelper
+            _isRunning = False
+            _desktopHelper?.KillHelper()
+        End SyncLock
     End Sub
 
     ' ==================== Evento OnSessionChange ====================
@@ -295,7 +300,10 @@ Public Class SessionManager
         _desktopHelper.KillHelper()
         ' The old Helper is killed first, and there is a 500 ms pause before the new launch.
         Thread.Sleep(500)
-        _desktopHelper.LaunchHelper(sessionId)
+        SyncLock _lockHelper
+            If Not _isRunning Then Return
+            _desktopHelper.LaunchHelper(sessionId)
+        End SyncLock
         RaiseEvent SessionChanged(sessionId)
     End Sub
 

@@ -227,10 +227,10 @@ Public Class Updater
             Dim idx = json.IndexOf(pattern)
             If idx > -1 Then
                 Dim start_ = idx + pattern.Length
-                ' Buscar la siguiente comilla doble
-                Dim end_ = json.IndexOf("""", start_)
-                If end_ > start_ Then
-                    Return json.Substring(start_, end_ - start_)
+                ' Hasta la siguiente comilla doble no escapada; se devuelve sin los escapes (\/, \", \uXXXX...)
+                Dim valor = Text.RegularExpressions.Regex.Match(json.Substring(start_), "^(?:\\.|[^""\\])*(?="")").Value
+                If valor <> "" Then
+                    Return Text.RegularExpressions.Regex.Unescape(valor)
                 End If
             End If
         Next
