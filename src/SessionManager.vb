@@ -57,7 +57,7 @@ Public Class SessionManager
 
     <DllImport("advapi32.dll", SetLastError:=True)>
     Private Shared Function AdjustTokenPrivileges(hToken As IntPtr, bDisable As Boolean,
-        ByRef NewState As TOKEN_PRIVILEGES_1, cbBuffer As Integer, PreviousState As IntPtr, ReturnLength As IntPtr) As Boolean
+        ByRef NewState As TOKEN_PRIVILEGES, cbBuffer As Integer, PreviousState As IntPtr, ReturnLength As IntPtr) As Boolean
     End Function
 
     ''' <summary>
@@ -66,7 +66,7 @@ Public Class SessionManager
     ''' bytes, and the API would read the wrong LUID.
     ''' </summary>
     <StructLayout(LayoutKind.Sequential, Pack:=1)>
-    Private Structure TOKEN_PRIVILEGES_1
+    Private Structure TOKEN_PRIVILEGES
         Public PrivilegeCount As Integer
         Public Luid As Long
         Public Attributes As Integer
@@ -403,7 +403,7 @@ Public Class SessionManager
                     Return
                 End If
 
-                Dim tp As New TOKEN_PRIVILEGES_1()
+                Dim tp As New TOKEN_PRIVILEGES()
                 tp.PrivilegeCount = 1
                 tp.Luid = luidPriv
                 tp.Attributes = SE_PRIVILEGE_ENABLED
