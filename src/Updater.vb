@@ -226,9 +226,9 @@ Public Class Updater
         For Each pattern In patterns
             Dim idx = json.IndexOf(pattern)
             If idx > -1 Then
-                Dim start_ = idx + pattern.Length
+                Dim start = idx + pattern.Length
                 ' Hasta la siguiente comilla doble no escapada; se devuelve sin los escapes (\/, \", \uXXXX...)
-                Dim valor = Text.RegularExpressions.Regex.Match(json.Substring(start_), "^(?:\\.|[^""\\])*(?="")").Value
+                Dim valor = Text.RegularExpressions.Regex.Match(json.Substring(start), "^(?:\\.|[^""\\])*(?="")").Value
                 If valor <> "" Then
                     Return Text.RegularExpressions.Regex.Unescape(valor)
                 End If
