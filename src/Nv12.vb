@@ -65,80 +65,79 @@ Public NotInheritable Class Nv12
         ' Ancho y alto pares, renglón del plano UV y base del plano UV en destino.
         Dim anchoPar As Integer = ancho And (-2)
         ' alto rounded down to even. The odd last row, if any, is handled after the chunks.
-        Dim parDe As Integer = alto And (-2)
+        Dim altoPar As Integer = alto And (-2)
         ' UV row length in bytes is ceil(ancho/2) pairs of U,V. For example, ancho=5 gives 6.
         Dim strideUV As Integer = ((ancho + 1) >> 1) << 1
         Dim baseUV As Integer = ancho * alto
 
         ' Reparto de los pares de renglones en tramos, unos cuatro por
         ' procesador y al menos cuatro pares por tramo.
-        Dim pares As Integer = parDe \ 2
+        Dim pares As Integer = altoPar \ 2
         ' With 1080 rows (540 pairs) and 8 processors, the divisor is 32. That gives
-        ' (540+31)\32=17 pairs per chunk, and numBilletes=(540+16)\17=32.
+        ' (540+31)\32=17 pairs per chunk, and numTramos=(540+16)\17=32.
         Dim paresPorTramo As Integer = Math.Max(4, (pares + Environment.ProcessorCount * 4 - 1) \ (Environment.ProcessorCount * 4))
-        Dim numBilletes As Integer
-        numBilletes = (pares + paresPorTramo - 1) \ paresPorTramo
+        Dim numTramos As Integer = (pares + paresPorTramo - 1) \ paresPorTramo
 
         ' With a single chunk or a single processor, everything runs on the calling thread.
-        If numBilletes <= 1 OrElse Environment.ProcessorCount <= 1 Then
-            ConvertirTramo(bgra, stride, ancho, destino, anchoPar, strideUV, baseUV, 0, parDe)
+        If numTramos <= 1 OrElse Environment.ProcessorCount <= 1 Then
+            ConvertirTramo(bgra, stride, ancho, destino, anchoPar, strideUV, baseUV, 0, altoPar)
         Else
-            Parallel.For(0, numBilletes, Sub(billete As Integer)
+            Parallel.For(0, numTramos, Sub(tramo As Integer)
                                              ' yDesde is always even and chunks never overlap.
                                              ' Each chunk writes only its own Y rows and UV rows
                                              ' (renglon>>1), so no locking is needed.
-                                             Dim yDesde As Integer = billete * paresPorTramo * 2
-                                             Dim yHasta As Integer = Math.Min(parDe, yDesde + paresPorTramo * 2)
+                                             Dim yDesde As Integer = tramo * paresPorTramo * 2
+                                             Dim yHasta As Integer = Math.Min(altoPar, yDesde + paresPorTramo * 2)
                                              ConvertirTramo(bgra, stride, ancho, destino, anchoPar, strideUV, baseUV, yDesde, yHasta)
                                          End Sub)
         End If
 
         ' Renglón impar extremo: su bloque UV se forma con sus propias
         ' muestras repetidas.
-        If parDe < alto Then
-            ' This runs after the chunks finish. It touches only row parDe and the last UV row,
+        If altoPar < alto Then
+            ' This runs after the chunks finish. It touches only row altoPar and the last UV row,
             ' which no chunk writes.
-            Dim origenY As Integer = parDe * stride
-            Dim destinoY As Integer = parDe * ancho
-            Dim destinoUV As Integer = baseUV + (parDe >> 1) * strideUV
+            Dim origenY As Integer = altoPar * stride
+            Dim destinoY As Integer = altoPar * ancho
+            Dim destinoUV As Integer = baseUV + (altoPar >> 1) * strideUV
             Dim fin As Integer = origenY + anchoPar * 4
             Do While origenY < fin
-                Dim obA As Integer = bgra(origenY)
-                Dim obA1 As Integer = bgra(origenY + 1)
-                Dim obA2 As Integer = bgra(origenY + 2)
-                Dim obB As Integer = bgra(origenY + 4)
-                Dim obB1 As Integer = bgra(origenY + 5)
-                Dim obB2 As Integer = bgra(origenY + 6)
+                Dim bA As Integer = bgra(origenY)
+                Dim gA As Integer = bgra(origenY + 1)
+                Dim rA As Integer = bgra(origenY + 2)
+                Dim bB As Integer = bgra(origenY + 4)
+                Dim gB As Integer = bgra(origenY + 5)
+                Dim rB As Integer = bgra(origenY + 6)
                 ' With R=G=B=255, (220*255+4224)>>8 gives 235. Black gives 4224>>8=16. Y always
                 ' stays in 16..235.
-                destino(destinoY) = CByte((66 * obA2 + 129 * obA1 + 25 * obA + REDONDEO_Y) >> 8)
-                destino(destinoY + 1) = CByte((66 * obB2 + 129 * obB1 + 25 * obB + REDONDEO_Y) >> 8)
+                destino(destinoY) = CByte((66 * rA + 129 * gA + 25 * bA + REDONDEO_Y) >> 8)
+                destino(destinoY + 1) = CByte((66 * rB + 129 * gB + 25 * bB + REDONDEO_Y) >> 8)
                 ' Two samples doubled give the same scale as a four-sample sum, so the shared >>10
-                ' still applies. For example, R=200 in both gives uB=800=4*200.
-                Dim uB As Integer = (obA2 + obB2) << 1
-                Dim vB As Integer = (obA1 + obB1) << 1
-                Dim cB As Integer = (obA + obB) << 1
+                ' still applies. For example, R=200 in both gives sumaR=800=4*200.
+                Dim sumaR As Integer = (rA + rB) << 1
+                Dim sumaG As Integer = (gA + gB) << 1
+                Dim sumaB As Integer = (bA + bB) << 1
                 ' The sums reach at most 1020, so U and V fall in 16..240. The shifted value is
                 ' never negative, because the lowest case is -112*1020+131584=17344. CByte
                 ' therefore never overflows.
-                destino(destinoUV) = CByte((-38 * uB - 74 * vB + 112 * cB + REDONDEO_UV) >> 10)
-                destino(destinoUV + 1) = CByte((112 * uB - 94 * vB - 18 * cB + REDONDEO_UV) >> 10)
+                destino(destinoUV) = CByte((-38 * sumaR - 74 * sumaG + 112 * sumaB + REDONDEO_UV) >> 10)
+                destino(destinoUV + 1) = CByte((112 * sumaR - 94 * sumaG - 18 * sumaB + REDONDEO_UV) >> 10)
                 origenY += 8
                 destinoY += 2
                 destinoUV += 2
             Loop
             If anchoPar < ancho Then
                 '  Columna impar: una muestra repetida de UV, el mismo color.
-                Dim obA As Integer = bgra(origenY)
-                Dim obA1 As Integer = bgra(origenY + 1)
-                Dim obA2 As Integer = bgra(origenY + 2)
-                destino(destinoY) = CByte((66 * obA2 + 129 * obA1 + 25 * obA + REDONDEO_Y) >> 8)
+                Dim bA As Integer = bgra(origenY)
+                Dim gA As Integer = bgra(origenY + 1)
+                Dim rA As Integer = bgra(origenY + 2)
+                destino(destinoY) = CByte((66 * rA + 129 * gA + 25 * bA + REDONDEO_Y) >> 8)
                 ' A lone pixel is its own 2x2 block, so its samples count four times.
-                Dim uB As Integer = (obA2 << 2)
-                Dim vB As Integer = (obA1 << 2)
-                Dim cB As Integer = (obA << 2)
-                destino(destinoUV) = CByte((-38 * uB - 74 * vB + 112 * cB + REDONDEO_UV) >> 10)
-                destino(destinoUV + 1) = CByte((112 * uB - 94 * vB - 18 * cB + REDONDEO_UV) >> 10)
+                Dim sumaR As Integer = (rA << 2)
+                Dim sumaG As Integer = (gA << 2)
+                Dim sumaB As Integer = (bA << 2)
+                destino(destinoUV) = CByte((-38 * sumaR - 74 * sumaG + 112 * sumaB + REDONDEO_UV) >> 10)
+                destino(destinoUV + 1) = CByte((112 * sumaR - 94 * sumaG - 18 * sumaB + REDONDEO_UV) >> 10)
             End If
         End If
 
@@ -158,31 +157,31 @@ Public NotInheritable Class Nv12
             Dim fin As Integer = origenR1 + anchoPar * 4
 
             Do While origenR1 < fin
-                Dim obA As Integer = bgra(origenR1)
-                Dim obA1 As Integer = bgra(origenR1 + 1)
-                Dim obA2 As Integer = bgra(origenR1 + 2)
-                Dim obB As Integer = bgra(origenR1 + 4)
-                Dim obB1 As Integer = bgra(origenR1 + 5)
-                Dim obB2 As Integer = bgra(origenR1 + 6)
-                Dim obC As Integer = bgra(origenR2)
-                Dim obC1 As Integer = bgra(origenR2 + 1)
-                Dim obC2 As Integer = bgra(origenR2 + 2)
-                Dim obD As Integer = bgra(origenR2 + 4)
-                Dim obD1 As Integer = bgra(origenR2 + 5)
-                Dim obD2 As Integer = bgra(origenR2 + 6)
+                Dim bA As Integer = bgra(origenR1)
+                Dim gA As Integer = bgra(origenR1 + 1)
+                Dim rA As Integer = bgra(origenR1 + 2)
+                Dim bB As Integer = bgra(origenR1 + 4)
+                Dim gB As Integer = bgra(origenR1 + 5)
+                Dim rB As Integer = bgra(origenR1 + 6)
+                Dim bC As Integer = bgra(origenR2)
+                Dim gC As Integer = bgra(origenR2 + 1)
+                Dim rC As Integer = bgra(origenR2 + 2)
+                Dim bD As Integer = bgra(origenR2 + 4)
+                Dim gD As Integer = bgra(origenR2 + 5)
+                Dim rD As Integer = bgra(origenR2 + 6)
 
-                destino(destinoR1) = CByte((66 * obA2 + 129 * obA1 + 25 * obA + REDONDEO_Y) >> 8)
-                destino(destinoR1 + 1) = CByte((66 * obB2 + 129 * obB1 + 25 * obB + REDONDEO_Y) >> 8)
-                destino(destinoR2) = CByte((66 * obC2 + 129 * obC1 + 25 * obC + REDONDEO_Y) >> 8)
-                destino(destinoR2 + 1) = CByte((66 * obD2 + 129 * obD1 + 25 * obD + REDONDEO_Y) >> 8)
+                destino(destinoR1) = CByte((66 * rA + 129 * gA + 25 * bA + REDONDEO_Y) >> 8)
+                destino(destinoR1 + 1) = CByte((66 * rB + 129 * gB + 25 * bB + REDONDEO_Y) >> 8)
+                destino(destinoR2) = CByte((66 * rC + 129 * gC + 25 * bC + REDONDEO_Y) >> 8)
+                destino(destinoR2 + 1) = CByte((66 * rD + 129 * gD + 25 * bD + REDONDEO_Y) >> 8)
 
-                ' uB sums the R bytes (offset 2), vB the G bytes and cB the B bytes. The alpha
-                ' byte at offset 3 is never read.
-                Dim uB As Integer = obA2 + obB2 + obC2 + obD2
-                Dim vB As Integer = obA1 + obB1 + obC1 + obD1
-                Dim cB As Integer = obA + obB + obC + obD
-                destino(destinoUV) = CByte((-38 * uB - 74 * vB + 112 * cB + REDONDEO_UV) >> 10)
-                destino(destinoUV + 1) = CByte((112 * uB - 94 * vB - 18 * cB + REDONDEO_UV) >> 10)
+                ' sumaR adds the R bytes (offset 2), sumaG the G bytes and sumaB the B bytes. The
+                ' alpha byte at offset 3 is never read.
+                Dim sumaR As Integer = rA + rB + rC + rD
+                Dim sumaG As Integer = gA + gB + gC + gD
+                Dim sumaB As Integer = bA + bB + bC + bD
+                destino(destinoUV) = CByte((-38 * sumaR - 74 * sumaG + 112 * sumaB + REDONDEO_UV) >> 10)
+                destino(destinoUV + 1) = CByte((112 * sumaR - 94 * sumaG - 18 * sumaB + REDONDEO_UV) >> 10)
 
                 origenR1 += 8
                 origenR2 += 8
@@ -195,19 +194,19 @@ Public NotInheritable Class Nv12
             If anchoPar < ancho Then
                 '  Columna impar: dos muestras Y (su renglón y su pareja)
                 ' repiten el mismo color y, de un píxel, son su propio bloque.
-                Dim obA As Integer = bgra(origenR1)
-                Dim obA1 As Integer = bgra(origenR1 + 1)
-                Dim obA2 As Integer = bgra(origenR1 + 2)
-                Dim obB As Integer = bgra(origenR2)
-                Dim obB1 As Integer = bgra(origenR2 + 1)
-                Dim obB2 As Integer = bgra(origenR2 + 2)
-                destino(destinoR1) = CByte((66 * obA2 + 129 * obA1 + 25 * obA + REDONDEO_Y) >> 8)
-                destino(destinoR2) = CByte((66 * obB2 + 129 * obB1 + 25 * obB + REDONDEO_Y) >> 8)
-                Dim uB As Integer = (obA2 + obB2) << 1
-                Dim vB As Integer = (obA1 + obB1) << 1
-                Dim cB As Integer = (obA + obB) << 1
-                destino(destinoUV) = CByte((-38 * uB - 74 * vB + 112 * cB + REDONDEO_UV) >> 10)
-                destino(destinoUV + 1) = CByte((112 * uB - 94 * vB - 18 * cB + REDONDEO_UV) >> 10)
+                Dim bA As Integer = bgra(origenR1)
+                Dim gA As Integer = bgra(origenR1 + 1)
+                Dim rA As Integer = bgra(origenR1 + 2)
+                Dim bB As Integer = bgra(origenR2)
+                Dim gB As Integer = bgra(origenR2 + 1)
+                Dim rB As Integer = bgra(origenR2 + 2)
+                destino(destinoR1) = CByte((66 * rA + 129 * gA + 25 * bA + REDONDEO_Y) >> 8)
+                destino(destinoR2) = CByte((66 * rB + 129 * gB + 25 * bB + REDONDEO_Y) >> 8)
+                Dim sumaR As Integer = (rA + rB) << 1
+                Dim sumaG As Integer = (gA + gB) << 1
+                Dim sumaB As Integer = (bA + bB) << 1
+                destino(destinoUV) = CByte((-38 * sumaR - 74 * sumaG + 112 * sumaB + REDONDEO_UV) >> 10)
+                destino(destinoUV + 1) = CByte((112 * sumaR - 94 * sumaG - 18 * sumaB + REDONDEO_UV) >> 10)
             End If
         Next
     End Sub
@@ -250,17 +249,17 @@ Public NotInheritable Class Nv12
         Next
 
         ' Cuadrado naranja con borde oscuro que se mueve con el tiempo.
-        Dim laCaja As Integer = ancho \ 6
-        If laCaja < 4 Then laCaja = 4
-        If laCaja > ancho Then laCaja = ancho
-        Dim altaCaja As Integer = alto \ 6
-        If altaCaja < 4 Then altaCaja = 4
-        If altaCaja > alto Then altaCaja = alto
-        ' cajaX runs from -laCaja to ancho-1, so the square enters from the left edge. For
-        ' example, ancho=600 and laCaja=100 give -100..599. cx0 and cx1 clip it to the image.
-        Dim cajaX As Integer = (t * 5) Mod (ancho + laCaja) - laCaja
+        Dim anchoCaja As Integer = ancho \ 6
+        If anchoCaja < 4 Then anchoCaja = 4
+        If anchoCaja > ancho Then anchoCaja = ancho
+        Dim altoCaja As Integer = alto \ 6
+        If altoCaja < 4 Then altoCaja = 4
+        If altoCaja > alto Then altoCaja = alto
+        ' cajaX runs from -anchoCaja to ancho-1, so the square enters from the left edge. For
+        ' example, ancho=600 and anchoCaja=100 give -100..599. cx0 and cx1 clip it to the image.
+        Dim cajaX As Integer = (t * 5) Mod (ancho + anchoCaja) - anchoCaja
         Dim cajaY As Integer = 0
-        Dim rango As Integer = alto - altaCaja
+        Dim rango As Integer = alto - altoCaja
         If rango > 0 Then
             Dim v As Integer = (t * 3) Mod (2 * rango)
             ' This is a triangle wave that bounces between 0 and rango. For example, rango=100
@@ -268,15 +267,15 @@ Public NotInheritable Class Nv12
             cajaY = If(v <= rango, v, 2 * rango - v)
         End If
         Dim cx0 As Integer = If(cajaX < 0, 0, cajaX)
-        Dim cx1 As Integer = If(cajaX + laCaja > ancho, ancho, cajaX + laCaja)
+        Dim cx1 As Integer = If(cajaX + anchoCaja > ancho, ancho, cajaX + anchoCaja)
         ' cajaY never exceeds rango, so the last row stays inside the image.
-        For y As Integer = cajaY To cajaY + altaCaja - 1
-            Dim borde As Boolean = (y - cajaY < 2) OrElse (cajaY + altaCaja - 1 - y < 2)
+        For y As Integer = cajaY To cajaY + altoCaja - 1
+            Dim borde As Boolean = (y - cajaY < 2) OrElse (cajaY + altoCaja - 1 - y < 2)
             Dim r As Integer = y * stride + cx0 * 4
             For x As Integer = cx0 To cx1 - 1
                 ' Tests against cajaX, not cx0, so a side clipped by the image edge shows no
                 ' border.
-                If borde OrElse (x - cajaX < 2) OrElse (cajaX + laCaja - 1 - x < 2) Then
+                If borde OrElse (x - cajaX < 2) OrElse (cajaX + anchoCaja - 1 - x < 2) Then
                     bgra(r) = 32
                     bgra(r + 1) = 32
                     bgra(r + 2) = 32
@@ -292,13 +291,13 @@ Public NotInheritable Class Nv12
         Next
 
         ' Ajedrez de píxeles 1x1 en el último cuarto, alterna en cada cuadro.
-        Dim renglonJ As Integer = alto * 3 \ 4
-        ' Below 12 rows barraJ is 0 and no checkerboard is drawn. For example, alto=480 covers
+        Dim inicioAjedrez As Integer = alto * 3 \ 4
+        ' Below 12 rows altoAjedrez is 0 and no checkerboard is drawn. For example, alto=480 covers
         ' rows 360..399.
-        Dim barraJ As Integer = alto \ 12
-        Dim renglonJ0 As Integer = renglonJ + barraJ
-        If renglonJ0 > alto Then renglonJ0 = alto
-        For y As Integer = renglonJ To renglonJ0 - 1
+        Dim altoAjedrez As Integer = alto \ 12
+        Dim finAjedrez As Integer = inicioAjedrez + altoAjedrez
+        If finAjedrez > alto Then finAjedrez = alto
+        For y As Integer = inicioAjedrez To finAjedrez - 1
             Dim r As Integer = y * stride
             ' The phase flips per row and per frame, so each pixel alternates between frames.
             Dim fase As Integer = (y + t) And 1
