@@ -344,7 +344,7 @@ Public NotInheritable Class Nv12
         If a Is Nothing Then Throw New ArgumentNullException(NameOf(a))
         If b Is Nothing Then Throw New ArgumentNullException(NameOf(b))
         If desde < 0 OrElse longitud <= 0 Then Throw New ArgumentOutOfRangeException(NameOf(desde) & "/" & NameOf(longitud))
-        If a.Length < desde + longitud OrElse Not (b.Length >= desde + longitud) Then
+        If a.Length < desde + longitud OrElse b.Length < desde + longitud Then
             Throw New ArgumentException("El tramo se sale de los buferes")
         End If
 
