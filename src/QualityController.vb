@@ -169,14 +169,14 @@ Public Class QualityController
             Dim kb As Double = bytes / 1024.0
 
             ' Primer envío o envío tras una pausa: el búfer vacío absorbe el arranque
-            Dim esInter As Boolean = (_tickFinUltimoEnvio = 0) OrElse
+            Dim trasPausa As Boolean = (_tickFinUltimoEnvio = 0) OrElse
                 MsDesdeTick(_tickFinUltimoEnvio) - ms > GAP_REPOSO_MS
 
             _tickFinUltimoEnvio = ahora
 
             ' After a pause the first 128 KB go into the buffer, not the link, so a 100 KB send
             ' after a pause measures nothing.
-            Dim kbMedibles As Double = kb - If(esInter, BUFFER_KB, 0.0)
+            Dim kbMedibles As Double = kb - If(trasPausa, BUFFER_KB, 0.0)
 
             Dim esMedida As Boolean = kbMedibles > 16 AndAlso ms >= MS_MINIMO_MEDIDA
 
@@ -269,10 +269,10 @@ Public Class QualityController
             If _escalon <> antes Then
                 ' Both the wait to climb and the wait after a change count from here.
                 _tickUltimoCambio = ahora
-                Dim panel As Escalon = ESCALERA(_escalon)
+                Dim elegido As Escalon = ESCALERA(_escalon)
                 DiagLog.Write($"[Calidad] {kb:F0} KB en {ms} ms, caudal {_kbps:F0} KB/s, " +
                               $"completo estimado {EstKB(_escalon):F0} KB -> nivel {_escalon + 1}/{ESCALERA.Length} " +
-                              $"({panel.Ancho} px, q{panel.Calidad})")
+                              $"({elegido.Ancho} px, q{elegido.Calidad})")
             End If
         End SyncLock
     End Sub
