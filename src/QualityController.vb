@@ -290,7 +290,6 @@ Public Class QualityController
             If _kbps <= 0 Then Return 0
 
             Dim ahora As Integer = Environment.TickCount
-            Dim kbpsH264 As Double
 
             ' The probe runs only when no measurement is younger than 10 s.
             If _tickUltimaMedida = 0 OrElse Transcurrido(ahora, _tickUltimaMedida) >= MEDIDA_CADUCA_MS Then
@@ -310,10 +309,8 @@ Public Class QualityController
                 End If
             End If
 
-            kbpsH264 = _kbps * FACTOR_H264
-
             ' The result is always within 300–6000 kbit/s; 30 KB/s × 6.4 = 192 returns 300.
-            Return CInt(Math.Max(300.0, Math.Min(6000.0, kbpsH264)))
+            Return CInt(Math.Max(300.0, Math.Min(6000.0, _kbps * FACTOR_H264)))
         End SyncLock
     End Function
 
@@ -370,8 +367,8 @@ Public Class QualityController
     ''' </summary>
     Private Shared Function Transcurrido(ahora As Integer, antes As Integer) As Long
         Dim d As Long = CLng(ahora) - CLng(antes)
-        If d < -2147483648L Then d += 4294967296L
-        If d > 2147483647L Then d -= 4294967296L
+        If d < Integer.MinValue Then d += 4294967296L
+        If d > Integer.MaxValue Then d -= 4294967296L
         Return d
     End Function
 
